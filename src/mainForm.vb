@@ -378,7 +378,7 @@ Public Class mainForm
             Dim currentComplexity As Object = Registry.GetValue(registryPath, "PasswordComplexity", 0)
             If currentComplexity Is Nothing OrElse CInt(currentComplexity) <> 0 Then
                 Registry.SetValue(registryPath, "PasswordComplexity", 0, RegistryValueKind.DWord)
-                TxtExcuteResult.AppendText("ℹ️ 已透過登錄表直接啟用密碼複雜度" & Environment.NewLine)
+                TxtExcuteResult.AppendText("ℹ️ 已透過登錄表直接停用密碼複雜度" & Environment.NewLine)
             End If
 
             Dim netProc As New Process With {
@@ -835,7 +835,7 @@ Public Class mainForm
             Dim output As String = proc.StandardOutput.ReadToEnd()
             proc.WaitForExit()
 
-            Return output.Contains("LICENSE")
+            Return output.Contains("LICENSED")
         Else
             TxtExcuteResult.AppendText("❌ 找不到 Office 版本，無法啟動 Office" & Environment.NewLine)
             Return False

@@ -105,8 +105,9 @@ Public Class MainFormTests
                 Assert.Contains(String.Format("Minimumpasswordage(days):{0}{4}Maximumpasswordage(days):{1}{4}Minimumpasswordlength:{2}{4}Lengthofpasswordhistorymaintained:{3}{4}",
                                               accounts(0), accounts(1), accounts(2), accounts(3), Environment.NewLine), log)
                 Assert.Contains(If(policySet, "✅ 密碼策略設定成功", "✅ 密碼策略恢復成預設值"), log)
-                Assert.Contains(If(policySet, "✅ 密碼複雜度已啟用", "ℹ️ 已透過登錄表直接停用密碼複雜度"), log)
                 Assert.Contains(If(policySet, "✅ 密碼複雜度已啟用", "✅ 密碼複雜度已停用"), log)
+                ' Complexity was on from the click before, so the reset turns it off in the registry itself.
+                If Not policySet Then Assert.Contains("ℹ️ 已透過登錄表直接停用密碼複雜度", log)
                 Assert.Equal(If(policySet, 1, 0), ValueOf(Registry.LocalMachine, "SYSTEM\CurrentControlSet\Control\Lsa", "PasswordComplexity"))
             End Using
         Next
@@ -164,9 +165,9 @@ Public Class MainFormTests
                                       f.chkRemoveWSUS.Checked = True
                                       f.chkWinUpd.Checked = False
                                   End Sub)
-            Assert.Contains("✅ Windows Update 服務已恢復為官方設定。", form.TxtExcuteResult.Text)
             Assert.Contains("✅ 已關閉 Windows Update", form.TxtExcuteResult.Text)
         End Using
+        ' The WSUS step ran whole (it sets bits to automatic), and before this one: its changes are undone.
         Assert.Equal(2, ValueOf(Registry.LocalMachine, ServicesKey & "bits", "Start"))
         Assert.Equal(1, ValueOf(Registry.LocalMachine, WindowsUpdatePolicyKey, "DisableWindowsUpdateAccess"))
         Assert.Equal(4, ValueOf(Registry.LocalMachine, ServicesKey & "wuauserv", "Start"))

@@ -8,7 +8,6 @@ Module WindowsCommands
     Const AccountPolicyKey As String = "SOFTWARE\WindowsHostStandIn\AccountPolicy"
     Const WindowsLicensingKey As String = "SOFTWARE\Microsoft\Windows NT\CurrentVersion\SoftwareProtectionPlatform"
     Const OfficeLicensingKey As String = "SOFTWARE\Microsoft\OfficeSoftwareProtectionPlatform"
-    Const KmsRefusal As String = "0xC004F074 The Software Licensing Service reported that the computer could not be activated. No Key Management Service (KMS) could be contacted."
 
     Function Main(args As String()) As Integer
         Return Run(args(0), args.Skip(1).ToArray())
@@ -196,7 +195,7 @@ Module WindowsCommands
                 Console.WriteLine("金鑰管理服務電腦名稱已成功設定為 " & value & "。")
                 Return 0
             Case "ato"
-                Console.WriteLine("正在啟用 Windows(R), Education edition..." & vbLf & "錯誤: " & KmsRefusal)
+                Console.WriteLine("正在啟用 Windows(R), Education edition..." & vbLf & "錯誤: 0xC004F074 軟體授權服務報告無法啟用電腦。無法連絡任何金鑰管理服務 (KMS)。")
                 Return 1
             Case "dli"
                 Console.WriteLine("名稱: Windows(R), Education edition" & vbLf & "描述: Windows(R) Operating System, VOLUME_KMSCLIENT channel" & vbLf &
@@ -215,8 +214,7 @@ Module WindowsCommands
                 StoreKmsServer(OfficeLicensingKey, If(optionAndValue(0).ToLowerInvariant() = "/sethst", "KeyManagementServiceName", "KeyManagementServicePort"), optionAndValue(1))
                 Console.WriteLine("Successfully applied setting.")
             Case "/act"
-                Console.WriteLine("Installed product key detected - attempting to activate the following product:" & vbLf & "LICENSE NAME: Office 16, Office16ProPlusVL_KMS_Client edition" & vbLf &
-                                  "ERROR CODE: " & KmsRefusal.Replace(" The", vbLf & "ERROR DESCRIPTION: The"))
+                Console.WriteLine("ERROR CODE: 0xC004F074" & vbLf & "ERROR DESCRIPTION: No Key Management Service (KMS) could be contacted.")
                 Return 1
             Case "/dstatus"
                 Console.WriteLine("LICENSE NAME: Office 16, Office16ProPlusVL_KMS_Client edition" & vbLf & "LICENSE DESCRIPTION: Office 16, VOLUME_KMSCLIENT channel" & vbLf &

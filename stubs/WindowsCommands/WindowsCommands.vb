@@ -208,10 +208,11 @@ Module WindowsCommands
 
     ' ospp.vbs /sethst:host, /setprt:port, /act, /dstatus.
     Function RunOspp(optionAndValue As String()) As Integer
+        Dim optionName = optionAndValue(0).ToLowerInvariant()
         Console.WriteLine("---Processing--------------------------" & vbLf & "---------------------------------------")
-        Select Case optionAndValue(0).ToLowerInvariant()
+        Select Case optionName
             Case "/sethst", "/setprt"
-                StoreKmsServer(OfficeLicensingKey, If(optionAndValue(0).ToLowerInvariant() = "/sethst", "KeyManagementServiceName", "KeyManagementServicePort"), optionAndValue(1))
+                StoreKmsServer(OfficeLicensingKey, If(optionName = "/sethst", "KeyManagementServiceName", "KeyManagementServicePort"), optionAndValue(1))
                 Console.WriteLine("Successfully applied setting.")
             Case "/act"
                 Console.WriteLine("ERROR CODE: 0xC004F074" & vbLf & "ERROR DESCRIPTION: No Key Management Service (KMS) could be contacted.")

@@ -485,14 +485,6 @@ Public Class mainForm
                 End If
             End Using
 
-            ' 啟動 Windows Update 服務
-            Dim wuService As ServiceController = New ServiceController("wuauserv")
-            ' Status is read once at construction. Only a fully stopped service is started, and
-            ' Start does not wait for it to reach Running.
-            If wuService.Status = ServiceControllerStatus.Stopped Then
-                wuService.Start()
-            End If
-
             ' 設置 Windows Update 服務自動啟動
             Dim proc As New Process With {
                 .StartInfo = New ProcessStartInfo With {
@@ -504,6 +496,14 @@ Public Class mainForm
             }
             proc.Start()
             proc.WaitForExit()
+
+            ' 啟動 Windows Update 服務
+            Dim wuService As ServiceController = New ServiceController("wuauserv")
+            ' Status is read once at construction. Only a fully stopped service is started, and
+            ' Start does not wait for it to reach Running.
+            If wuService.Status = ServiceControllerStatus.Stopped Then
+                wuService.Start()
+            End If
 
             TxtExcuteResult.AppendText("✅ 已啟用 Windows Update" & Environment.NewLine)
         Catch ex As Exception
@@ -574,7 +574,7 @@ Public Class mainForm
             Dim proc As Process = New Process With {
     .StartInfo = New ProcessStartInfo With {
     .FileName = "cmd.exe",
-    .Arguments = "/c net stop wuauserv && net stop bits && net stop cryptsvc && rd /s /q %SystemRoot%\SoftwareDistribution && rd /s /q %SystemRoot%\System32\catroot2 && sc config wuauserv start= auto && sc config bits start= auto && sc config cryptsvc start= auto && net start wuauserv && net start bits && net start cryptsvc",
+    .Arguments = "/c net stop wuauserv & net stop bits & net stop cryptsvc & rd /s /q %SystemRoot%\SoftwareDistribution & rd /s /q %SystemRoot%\System32\catroot2 & sc config wuauserv start= auto && sc config bits start= auto && sc config cryptsvc start= auto && net start wuauserv && net start bits && net start cryptsvc",
     .Verb = "runas",
     .WindowStyle = ProcessWindowStyle.Hidden
 }
@@ -582,8 +582,11 @@ Public Class mainForm
             proc.Start()
             proc.WaitForExit()
 
-            ' Written after the chain finishes, whatever its exit code.
-            TxtExcuteResult.AppendText("✅ Windows Update 服務已恢復為官方設定。" & Environment.NewLine)
+            If proc.ExitCode = 0 Then
+                TxtExcuteResult.AppendText("✅ Windows Update 服務已恢復為官方設定。" & Environment.NewLine)
+            Else
+                TxtExcuteResult.AppendText("❌ Windows Update 服務重設失敗，結束代碼：" & proc.ExitCode & Environment.NewLine)
+            End If
         Catch ex As Exception
             TxtExcuteResult.AppendText("❌ 移除 WSUS 失敗：" & ex.Message & Environment.NewLine)
         End Try

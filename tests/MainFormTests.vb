@@ -135,6 +135,8 @@ Public Class MainFormTests
     <Fact>
     Public Sub RemoveWsusDeletesPolicyAndRestoresUpdateServices()
         FreshWindowsUpdateHost()
+        ' A service that is already stopped: its net stop fails, and the rest of the reset still runs.
+        Call New ServiceProcess.ServiceController("bits").Stop()
         Registry.LocalMachine.CreateSubKey(WindowsUpdatePolicyKey & "\AU").Close()
         Using form = ClickExecute(Sub(f) f.chkRemoveWSUS.Checked = True)
             Assert.Contains("✅ Windows Update 服務已恢復為官方設定。", form.TxtExcuteResult.Text)
@@ -151,16 +153,8 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
-    Public Sub WindowsUpdateOnThenOffStandingAfterWsus()
+    Public Sub WindowsUpdateOffStandingAfterWsusThenOnAgain()
         FreshWindowsUpdateHost()
-        Call New ServiceProcess.ServiceController("wuauserv").Stop()
-        Registry.SetValue("HKEY_LOCAL_MACHINE\" & WindowsUpdatePolicyKey, "DisableWindowsUpdateAccess", 1)
-        Using form = ClickExecute(Sub(f) f.chkWinUpd.Checked = True)
-            Assert.Contains("✅ 已啟用 Windows Update", form.TxtExcuteResult.Text)
-        End Using
-        Assert.Null(ValueOf(Registry.LocalMachine, WindowsUpdatePolicyKey, "DisableWindowsUpdateAccess"))
-        Assert.Equal(2, ValueOf(Registry.LocalMachine, ServicesKey & "wuauserv", "Start"))
-        Assert.Equal(ServiceProcess.ServiceControllerStatus.Running, New ServiceProcess.ServiceController("wuauserv").Status)
         Using form = ClickExecute(Sub(f)
                                       f.chkRemoveWSUS.Checked = True
                                       f.chkWinUpd.Checked = False
@@ -172,6 +166,13 @@ Public Class MainFormTests
         Assert.Equal(1, ValueOf(Registry.LocalMachine, WindowsUpdatePolicyKey, "DisableWindowsUpdateAccess"))
         Assert.Equal(4, ValueOf(Registry.LocalMachine, ServicesKey & "wuauserv", "Start"))
         Assert.Equal(ServiceProcess.ServiceControllerStatus.Stopped, New ServiceProcess.ServiceController("wuauserv").Status)
+        ' The service is disabled now: turning updates on sets it back to automatic and starts it.
+        Using form = ClickExecute(Sub(f) f.chkWinUpd.Checked = True)
+            Assert.Contains("✅ 已啟用 Windows Update", form.TxtExcuteResult.Text)
+        End Using
+        Assert.Null(ValueOf(Registry.LocalMachine, WindowsUpdatePolicyKey, "DisableWindowsUpdateAccess"))
+        Assert.Equal(2, ValueOf(Registry.LocalMachine, ServicesKey & "wuauserv", "Start"))
+        Assert.Equal(ServiceProcess.ServiceControllerStatus.Running, New ServiceProcess.ServiceController("wuauserv").Status)
     End Sub
 
     <Fact>

@@ -1,4 +1,4 @@
-' Stand-in for the Windows commands that the program starts and this machine lacks: cmd.exe /c A && B && ...
+' Stand-in for the Windows commands that the program starts and this machine lacks: cmd.exe /c A & B && ...
 ' (net, sc, rd, copy, secedit and gpupdate inside it), sc.exe, net.exe, ping, and cscript running slmgr.vbs or
 ' ospp.vbs. stubs/commands/<command> runs it with the command's name first. Services are those of the
 ' System.ServiceProcess stand-in; paths are found in the stand-in drive ./C:. The KMS server is a licence server
@@ -31,17 +31,19 @@ Module WindowsCommands
         Return 9009
     End Function
 
-    ' /c A && B && ...: runs each command in turn and stops at the first that fails, with its exit code.
+    ' /c A & B && C ...: as in cmd, && runs the next command only after a success and binds tighter than &, which
+    ' runs it whatever happened before; the exit code is that of the last command run.
     Function RunCmd(args As String()) As Integer
         Dim exitCode = 0
+        Dim skipping = False
         Dim command As New List(Of String)
-        For Each arg In args.Skip(1).Concat({"&&"})
-            If arg <> "&&" Then
+        For Each arg In args.Skip(1).Concat({"&"})
+            If arg <> "&&" AndAlso arg <> "&" Then
                 command.Add(arg)
                 Continue For
             End If
-            exitCode = Run(command(0), command.Skip(1).ToArray())
-            If exitCode <> 0 Then Return exitCode
+            If Not skipping Then exitCode = Run(command(0), command.Skip(1).ToArray())
+            skipping = arg = "&&" AndAlso (skipping OrElse exitCode <> 0)
             command.Clear()
         Next
         Return exitCode
